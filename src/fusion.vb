@@ -13,7 +13,7 @@ Class CFusion
     ''' </summary>
     Public Shared p As CParser
 
-    Private Shared Sub Main(ByVal args() As String)
+    Shared Sub Main(ByVal args() As String)
 
         p = New CParser(args)
 
