@@ -65,11 +65,11 @@ Class CFusion
                 sOutputName = sOutput
                 sOutputExt = "exe"
             Else
-                ' Only the first two dot-separated parts are used. "merged.dll" gives "merged" and
-                ' "dll".
+                ' The last dot-separated part is the extension. "merged.v2.dll" gives "merged.v2"
+                ' and "dll".
                 Dim sSplittedOutput() As String = sOutput.Split("."c)
-                sOutputName = sSplittedOutput(0)
-                sOutputExt = sSplittedOutput(1)
+                sOutputExt = sSplittedOutput(sSplittedOutput.GetUpperBound(0))
+                sOutputName = sOutput.Substring(0, sOutput.Length - sOutputExt.Length - 1)
             End If
 
             ' The assembly path is quoted so paths with spaces reach ildasm as one argument. The
@@ -141,13 +141,11 @@ Class CFusion
                 sExterns &= ".ver " & sV & vbLf & "}"
             Next
 
-            ' With no externs to import, the run ends here and ilasm is never started.
+            ' With no externs to import, this step is skipped.
             If sExterns.Length > 0 Then
                 Console.Write(vbLf & "Importing externs from dependencies" & vbLf & "- " & sOutputName & ".il")
                 iOutput.AddIL(sExterns)
                 Console.WriteLine(" [DONE]")
-            Else
-                Exit Sub
             End If
 
             Console.WriteLine(vbLf & "Importing code from dependencies")
@@ -375,6 +373,7 @@ Class CDependenciesWalker
                         End If
                     End If
                 End While
+                xml.Close()
             Catch fnf As FileNotFoundException
                 ' The flag limits the warning to one print per walker, although the file is tried
                 ' once per dependency.
@@ -411,10 +410,11 @@ Class CDependenciesWalker
         Dim objReturn As New ArrayList
         For Each objAssy As AssemblyName In DepArr
 
-            Dim dependencies() As AssemblyName = GetDep(objAssy)
+            ' A walker of its own gives this dependency's references alone, not all gathered so far.
+            Dim dependencies() As AssemblyName = New CDependenciesWalker().GetDep(objAssy)
             For Each DepAssyName As AssemblyName In dependencies
 
-                If System.Array.IndexOf(InputRef, DepAssyName) = -1 Then
+                If Not IsDuplicated(DepAssyName, InputRef) AndAlso Not IsDuplicated(DepAssyName, DepArr) AndAlso Not IsDuplicated(DepAssyName, objReturn.ToArray(GetType(AssemblyName))) Then
                     objReturn.Add(DepAssyName)
                 End If
 
@@ -516,7 +516,9 @@ Class CIlFile
 
         Dim txt As String = ReadToEnd()
         For i As Int32 = 0 To Assemblies.GetUpperBound(0)
-            Dim j As Int32 = txt.IndexOf(".assembly extern " & Assemblies(i).Name)
+            ' The name must be followed by white space, so "Lib" does not match "LibCore".
+            Dim m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(txt, "\.assembly extern " & System.Text.RegularExpressions.Regex.Escape(Assemblies(i).Name) & "\s")
+            Dim j As Int32 = If(m.Success, m.Index, -1)
             If j > -1 Then
                 Console.Write(" - " & Assemblies(i).Name)
                 ' Adding 1 makes the removed span include the closing brace.

@@ -8,8 +8,9 @@ Imports Xunit
 Namespace Fusion
 
 ''' <summary>
-''' Lib.dll and App.exe, assembled from IL text by stubs/ilasm.exe in a folder of their own. App
-''' prints what Lib's Greeter.Hello returns.
+''' Lib3.dll, Lib2.dll, Lib.dll and App.exe, assembled from IL text by stubs/ilasm.exe in a folder
+''' of their own. App prints what Lib's Greeter.Hello returns, which Lib takes from Lib2. Lib and Lib2
+''' both reference Lib3, which holds no code.
 ''' </summary>
 Public Class FixtureAssemblies
     Public ReadOnly Dir As String = NewFolder()
@@ -17,13 +18,20 @@ Public Class FixtureAssemblies
 
     Public Sub New()
         Const Corlib As String = ".assembly extern mscorlib { .publickeytoken = (B7 7A 5C 56 19 34 E0 89) .ver 4:0:0:0 }" & vbLf
-        File.WriteAllText(Path.Combine(Dir, "Lib.il"), Corlib & ".assembly Lib { .ver 1:0:0:0 }" & vbLf &
+        Const Lib3 As String = ".assembly extern Lib3 { .ver 1:0:0:0 }" & vbLf
+        File.WriteAllText(Path.Combine(Dir, "Lib3.il"), Corlib & ".assembly Lib3 { .ver 1:0:0:0 }")
+        File.WriteAllText(Path.Combine(Dir, "Lib2.il"), Corlib & Lib3 & ".assembly Lib2 { .ver 1:0:0:0 }" & vbLf &
+            ".namespace Lib2 { .class public Text extends [mscorlib]System.Object {" & vbLf &
+            ".method public static string Get() { ldstr ""hello from lib"" ret } } }")
+        File.WriteAllText(Path.Combine(Dir, "Lib.il"), Corlib & Lib3 & ".assembly extern Lib2 { .ver 1:0:0:0 }" & vbLf & ".assembly Lib { .ver 1:0:0:0 }" & vbLf &
             ".namespace Lib { .class public Greeter extends [mscorlib]System.Object {" & vbLf &
-            ".method public static string Hello() { ldstr ""hello from lib"" ret } } }")
+            ".method public static string Hello() { call string [Lib2]Lib2.Text::Get() ret } } }")
         File.WriteAllText(Path.Combine(Dir, "App.il"), Corlib & ".assembly extern Lib { .ver 1:0:0:0 }" & vbLf &
             ".assembly App { .ver 1:0:0:0 }" & vbLf & ".class public Program extends [mscorlib]System.Object {" & vbLf &
             ".method public static void Main() { .entrypoint call string [Lib]Lib.Greeter::Hello()" & vbLf &
             "call void [mscorlib]System.Console::WriteLine(string) ret } }")
+        Run(Path.Combine(Stubs, "ilasm.exe"), "Lib3.il /DLL", Dir)
+        Run(Path.Combine(Stubs, "ilasm.exe"), "Lib2.il /DLL", Dir)
         Run(Path.Combine(Stubs, "ilasm.exe"), "Lib.il /DLL", Dir)
         Run(Path.Combine(Stubs, "ilasm.exe"), "App.il", Dir)
     End Sub
@@ -74,10 +82,15 @@ Public Class FusionRunTests
     End Sub
 
     <Fact>
-    Public Sub Merge_MakesOneExeThatRunsWithoutItsDependency()
-        Dim output As String = fx.RunFusion("""" & Path.Combine(fx.Dir, "App.exe") & """ Merged.exe", work)
+    Public Sub Merge_MakesOneExeThatRunsWithoutItsDependencies_AndDeclaresEachOtherExternOnce()
+        Dim output As String = fx.RunFusion("""" & Path.Combine(fx.Dir, "App.exe") & """ Merged.exe -e Lib3", work)
 
-        Assert.Contains("[1] Lib", output)
+        Assert.Contains("[1] Lib" & vbLf & "[2] Lib2" & vbLf, output)
+        Dim externs As New List(Of String)
+        For Each line As String In File.ReadAllLines(Path.Combine(work, "Merged.il"))
+            If line.StartsWith(".assembly extern ") Then externs.Add(line.Substring(17).Trim())
+        Next
+        Assert.Equal({"mscorlib", "Lib3"}, externs)
         Assert.DoesNotContain("mscorlib", output)
         Assert.False(File.Exists(Path.Combine(work, "Lib.dll")))
         Assert.Equal("hello from lib", FixtureAssemblies.Run("mono", "Merged.exe", work).Trim())
@@ -85,9 +98,9 @@ Public Class FusionRunTests
 
     <Fact>
     Public Sub InputAndOutputSwitches_OverrideThePositionals_AndDllOutputIsALibrary()
-        fx.RunFusion("none.exe none.exe -i """ & Path.Combine(fx.Dir, "App.exe") & """ -o Merged.dll", work)
+        fx.RunFusion("none.exe none.exe -i """ & Path.Combine(fx.Dir, "App.exe") & """ -o Merged.v2.dll", work)
 
-        Dim pe() As Byte = File.ReadAllBytes(Path.Combine(work, "Merged.dll"))
+        Dim pe() As Byte = File.ReadAllBytes(Path.Combine(work, "Merged.v2.dll"))
         Dim characteristics As Int32 = BitConverter.ToUInt16(pe, BitConverter.ToInt32(pe, &H3C) + 22)
         Assert.Equal(&H2000, characteristics And &H2000)
         Assert.False(File.Exists(Path.Combine(work, "none.exe")))
@@ -104,7 +117,7 @@ Public Class FusionRunTests
     <Fact>
     Public Sub NothingLeftToMerge_WarnsOfMissingExcludeXml_AndStopsWithNone()
         File.Delete(Path.Combine(work, "exclude.xml"))
-        Dim output As String = RunMain(work, Path.Combine(fx.Dir, "Lib.dll"), "Out.exe", "-e", "mscorlib")
+        Dim output As String = RunMain(work, Path.Combine(fx.Dir, "Lib3.dll"), "Out.exe", "-e", "mscorlib")
 
         Assert.Contains("[Warning] exclude.xml not found", output)
         Assert.Contains(" [NONE]", output)
