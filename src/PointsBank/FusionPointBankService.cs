@@ -561,10 +561,13 @@ namespace Fusion
                                 response.participant.participantConfigurations.allowRedemption = fusionAccountInfoResponse.Account.AllowRedeem;
                             }
                             // When Account is null but Participant is present,
-                            // response.participant was never created in this method, so the
-                            // assignments below would throw.
+                            // response.participant is created here for the contact data.
                             if (fusionAccountInfoResponse.Participant != null)
                             {
+                                if (response.participant == null)
+                                {
+                                    response.participant = new Obvifen.RENVATEC.Entities.PointsBank.Participant();
+                                }
                                 response.participant.contactInformation = new Obvifen.RENVATEC.Entities.Participant.IndividualInformation();
                                 response.participant.contactInformation.contactInformation = new Obvifen.RENVATEC.Entities.Participant.ParticipantDemographics();
                                 response.participant.contactInformation.contactInformation.contactName = new Obvifen.RENVATEC.Entities.Participant.ContactName();
@@ -629,11 +632,10 @@ namespace Fusion
             {
                 uri = uri + fusionAccountInfoRequest.AccountNumber;
                 responseString = CallFusion(uri, "AccountInfo", "GET", "");
-                // A response body that deserializes to null, for example an empty string, still
-                // counts as a successful call. ProcessAccountInfoResponse then returns a result
-                // with no status set.
+                // A response body that deserializes to null, for example an empty string, is a
+                // SUBSYTEM_EXCEPTION, as a body that can't be read at all is.
                 fusionAccountInfoResponse = serializer.Deserialize<Fusion.AccountInfoResponse>(responseString);
-                serviceCallStatus = PopulateStatus(ErrorFields.SUCCESS, new Dictionary<string, string>(), true);
+                serviceCallStatus = PopulateStatus(fusionAccountInfoResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
             }
             catch (WebException webex)
             {
@@ -831,7 +833,7 @@ namespace Fusion
                 uri = uri + fusionAccountInfoRequest.AccountNumber + "/balance";
                 responseString = CallFusion(uri, "PointBalance", "GET", "");
                 fusionAccountInfoResponse = serializer.Deserialize<Fusion.PointBalanceResponse>(responseString);
-                serviceCallStatus = PopulateStatus(ErrorFields.SUCCESS, new Dictionary<string, string>(), true);
+                serviceCallStatus = PopulateStatus(fusionAccountInfoResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
             }
             catch (WebException webex)
             {
@@ -1050,7 +1052,7 @@ namespace Fusion
                 uri = uri + fusionAccountInfoRequest.AccountNumber;
                 responseString = CallFusion(uri, "ParticipantInfo", "GET", "");
                 fusionAccountInfoResponse = serializer.Deserialize<Fusion.ParticipantInfoResponse>(responseString);
-                serviceCallStatus = PopulateStatus(ErrorFields.SUCCESS, new Dictionary<string, string>(), true);
+                serviceCallStatus = PopulateStatus(fusionAccountInfoResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
             }
             catch (WebException webex)
             {
@@ -1285,7 +1287,7 @@ namespace Fusion
                 requestString = JsonConvert.SerializeObject(fusionRequest);
                 responseString = CallFusion(uri, "RedeemPoints", "POST", requestString);
                 fusionResponse = serializer.Deserialize<RedeemPointsResponse>(responseString);
-                serviceCallStatus = PopulateStatus(ErrorFields.SUCCESS, new Dictionary<string, string>(), true);
+                serviceCallStatus = PopulateStatus(fusionResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
 
             }
             catch (WebException webex)
@@ -1451,8 +1453,7 @@ namespace Fusion
         }
 
         /// <summary>
-        /// This writes the status and transaction data into the caller's result object. When the
-        /// call succeeds but the body is null, the result is left without a status.
+        /// This writes the status and transaction data into the caller's result object.
         /// </summary>
         private void ProcessReturnPointsResponse(ReturnPointsRequest pReturnPointsRequest, ref ReturnPointsSearchResult returnPointResponse, long accountNumber)
         {
@@ -1504,7 +1505,7 @@ namespace Fusion
                 requestString = JsonConvert.SerializeObject(fusionRequest);
                 responseString = CallFusion(uri, "ReturnPoints", "POST", requestString);
                 fusionResponse = serializer.Deserialize<ReturnPointsResponse>(responseString);
-                serviceCallStatus = PopulateStatus(ErrorFields.SUCCESS, new Dictionary<string, string>(), true);
+                serviceCallStatus = PopulateStatus(fusionResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
 
             }
             catch (WebException webex)
@@ -1876,10 +1877,10 @@ namespace Fusion
         {
             HttpWebRequest httpWebRequestActivity = null;
             string resString = string.Empty;
-            int timeOut = 0;
+            int timeOut = 100000;
 
             // The timeout comes from the TimeOut app setting in milliseconds. When the setting is
-            // absent, timeOut stays 0, and HttpWebRequest then gives up at once on every call. A
+            // absent, timeOut stays at HttpWebRequest's own default of 100 seconds. A
             // non-numeric value throws FormatException here, outside the try block.
             if (ConfigurationManager.AppSettings["TimeOut"] != null)
             {

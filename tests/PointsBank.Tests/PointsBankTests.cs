@@ -114,6 +114,12 @@ namespace Fusion.Tests
             Assert.Equal("1 Bletchley Lane|Milton Keynes|BKM|MK3 6EB|GB", string.Join("|", contact.addresses.Select(a => a.addressLine1 + a.addressLine2 + "|" + a.city + "|" + a.stateProvince + "|" + a.postalCode + "|" + a.countryCode)));
             Assert.Equal(new[] { "DaytimePhone +44 1908 100200", "Night +44 1908 100300", "Mobile +44 7700 100202" },
                 contact.contactNumbers.Select(n => n.phoneType + " " + n.phoneNumber));
+
+            listeners.Reply = "{\"Participant\":{\"FirstName\":\"Grace\",\"City\":\"Arlington\"}}";
+            result = AccountInfo("Codes", "1003");
+            AssertStatus(ErrorFields.SUCCESS, result.status);
+            Assert.Null(result.participant.pointBalance);
+            Assert.Equal("Grace Arlington", result.participant.contactInformation.contactInformation.contactName.firstName + " " + result.participant.contactInformation.contactInformation.addresses.Single().city);
         }
 
         [Fact]
