@@ -130,8 +130,7 @@ Class CFusion
                 If sPKT.GetUpperBound(0) > 0 Then
                     Dim sPKS As String = ""
                     For u As Int32 = 0 To sPKT.GetUpperBound(0)
-                        Dim j As Int32 = sPKT(u)
-                        sPKS &= j.ToString("x") & " "
+                        sPKS &= sPKT(u).ToString("x") & " "
                     Next
                     sExterns &= ".publickeytoken = (" & sPKS & ")" & vbLf
                 End If
@@ -517,7 +516,7 @@ Class CIlFile
         Dim txt As String = ReadToEnd()
         For i As Int32 = 0 To Assemblies.GetUpperBound(0)
             ' The name must be followed by white space, so "Lib" does not match "LibCore".
-            Dim m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(txt, "\.assembly extern " & System.Text.RegularExpressions.Regex.Escape(Assemblies(i).Name) & "\s")
+            Dim m As Match = Regex.Match(txt, "\.assembly extern " & Regex.Escape(Assemblies(i).Name) & "\s")
             Dim j As Int32 = If(m.Success, m.Index, -1)
             If j > -1 Then
                 Console.Write(" - " & Assemblies(i).Name)
@@ -542,23 +541,23 @@ Class CIlFile
     ''' </summary>
     Protected Function GetCloseBraceIndex(ByVal sIn As String, ByVal nStart As Int32, ByVal sOpenChar As Char, ByVal sCloseChar As Char) As Int32
 
-        Dim objStack As Int32 = -1
+        Dim nDepth As Int32 = -1
 
         For i As Int32 = nStart To sIn.Length - 1
             If sIn.Chars(i) = sOpenChar Then
-                If objStack = -1 Then
-                    objStack = 1
+                If nDepth = -1 Then
+                    nDepth = 1
                 Else
-                    objStack += 1
+                    nDepth += 1
                 End If
             ElseIf sIn.Chars(i) = sCloseChar Then
-                If objStack < 1 Then
+                If nDepth < 1 Then
                     Return -1
                 End If
-                objStack -= 1
+                nDepth -= 1
             End If
 
-            If objStack = 0 Then
+            If nDepth = 0 Then
                 Return i
             End If
 
