@@ -773,31 +773,31 @@ namespace Fusion
         private PointBalanceSearchResult ProcessPointBalanceResponse(Account fusionAccountInfoRequest)
         {
             ServiceStatus serviceCallStatus = null;
-            Fusion.PointBalanceResponse fusionpointbalanceresponse = null;
+            Fusion.PointBalanceResponse fusionPointBalanceResponse = null;
             PointBalanceSearchResult response = new PointBalanceSearchResult();
             try
             {
-                fusionpointbalanceresponse = InvokeFusionForPointBalance(fusionAccountInfoRequest, out serviceCallStatus);
+                fusionPointBalanceResponse = InvokeFusionForPointBalance(fusionAccountInfoRequest, out serviceCallStatus);
                 if (serviceCallStatus.StatusCode == GetStatusCodeFromErrorMessage(ErrorFields.SUCCESS))
                 {
-                    if (fusionpointbalanceresponse != null)
+                    if (fusionPointBalanceResponse != null)
                     {
-                        if (fusionpointbalanceresponse.Error)
+                        if (fusionPointBalanceResponse.Error)
                         {
-                            response.status = GetMarsStatusFromFusionResponse(fusionpointbalanceresponse.ErrorCode.ToString(), fusionpointbalanceresponse.ErrorMessage.ToString());
+                            response.status = GetMarsStatusFromFusionResponse(fusionPointBalanceResponse.ErrorCode.ToString(), fusionPointBalanceResponse.ErrorMessage.ToString());
                         }
                         else
                         {
-                            if (fusionpointbalanceresponse.Account != null)
+                            if (fusionPointBalanceResponse.Account != null)
                             {
                                 response.participant = new Obvifen.RENVATEC.Entities.PointsBank.Participant();
                                 response.participant.participantIdentity = new Obvifen.RENVATEC.Entities.PointsBank.ParticipantIdentity();
-                                response.participant.participantIdentity.accountIdentifier = fusionpointbalanceresponse.Account.AccountNumber.ToString();
+                                response.participant.participantIdentity.accountIdentifier = fusionPointBalanceResponse.Account.AccountNumber.ToString();
                                 response.participant.pointBalance = new Obvifen.RENVATEC.Entities.PointsBank.ParticipantPointBalance();
-                                response.participant.pointBalance.pointBalance = fusionpointbalanceresponse.Account.PointBalance.ToString();
-                                response.participant.pointBalance.pointCurrency = fusionpointbalanceresponse.Account.PointDollarValue.ToString();
+                                response.participant.pointBalance.pointBalance = fusionPointBalanceResponse.Account.PointBalance.ToString();
+                                response.participant.pointBalance.pointCurrency = fusionPointBalanceResponse.Account.PointDollarValue.ToString();
                                 response.participant.participantConfigurations = new Obvifen.RENVATEC.Entities.PointsBank.ParticipantConfigurations();
-                                response.participant.participantConfigurations.allowRedemption = fusionpointbalanceresponse.Account.AllowRedeem;
+                                response.participant.participantConfigurations.allowRedemption = fusionPointBalanceResponse.Account.AllowRedeem;
                             }
 
                             response.status = this.PopulateStatus(ErrorFields.SUCCESS, new Dictionary<string, string>(), true);
@@ -816,13 +816,13 @@ namespace Fusion
             finally
             {
                 serviceCallStatus = null;
-                fusionpointbalanceresponse = null;
+                fusionPointBalanceResponse = null;
             }
             return response;
         }
         private Fusion.PointBalanceResponse InvokeFusionForPointBalance(Account fusionAccountInfoRequest, out ServiceStatus serviceCallStatus)
         {
-            Fusion.PointBalanceResponse fusionAccountInfoResponse = null;
+            Fusion.PointBalanceResponse fusionPointBalanceResponse = null;
             serviceCallStatus = new ServiceStatus();
             var responseString = string.Empty;
             try
@@ -832,8 +832,8 @@ namespace Fusion
                 // PointBalance uses the same AccountInfoServiceUri setting as AccountInfo.
                 uri = uri + fusionAccountInfoRequest.AccountNumber + "/balance";
                 responseString = CallFusion(uri, "PointBalance", "GET", "");
-                fusionAccountInfoResponse = serializer.Deserialize<Fusion.PointBalanceResponse>(responseString);
-                serviceCallStatus = PopulateStatus(fusionAccountInfoResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
+                fusionPointBalanceResponse = serializer.Deserialize<Fusion.PointBalanceResponse>(responseString);
+                serviceCallStatus = PopulateStatus(fusionPointBalanceResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
             }
             catch (WebException webex)
             {
@@ -854,7 +854,7 @@ namespace Fusion
                 serviceCallStatus = PopulateStatus(ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
                 EventServiceHelper.MakeLogEntry("ProcessingError", providerEvent, ex, System.AppDomain.CurrentDomain.FriendlyName, Severity.Error);
             }
-            return fusionAccountInfoResponse;
+            return fusionPointBalanceResponse;
         }
 
         /// <summary>
@@ -962,59 +962,59 @@ namespace Fusion
         private DemographicsSearchResult ProcessDemoResponse(Account fusionAccountInfoRequest)
         {
             ServiceStatus serviceCallStatus = null;
-            Fusion.ParticipantInfoResponse fusionAccountInfoResponse = null;
+            Fusion.ParticipantInfoResponse fusionParticipantInfoResponse = null;
             DemographicsSearchResult response = new DemographicsSearchResult();
             try
             {
-                fusionAccountInfoResponse = InvokeFusionForDemo(fusionAccountInfoRequest, out serviceCallStatus);
+                fusionParticipantInfoResponse = InvokeFusionForDemo(fusionAccountInfoRequest, out serviceCallStatus);
                 if (serviceCallStatus.StatusCode == GetStatusCodeFromErrorMessage(ErrorFields.SUCCESS))
                 {
-                    if (fusionAccountInfoResponse != null)
+                    if (fusionParticipantInfoResponse != null)
                     {
-                        if (fusionAccountInfoResponse.Error)
+                        if (fusionParticipantInfoResponse.Error)
                         {
-                            response.status = GetMarsStatusFromFusionResponse(fusionAccountInfoResponse.ErrorCode.ToString(), fusionAccountInfoResponse.ErrorMessage.ToString());
+                            response.status = GetMarsStatusFromFusionResponse(fusionParticipantInfoResponse.ErrorCode.ToString(), fusionParticipantInfoResponse.ErrorMessage.ToString());
                         }
                         else
                         {
-                            if (fusionAccountInfoResponse.Participant != null)
+                            if (fusionParticipantInfoResponse.Participant != null)
                             {
                                 response.participant = new Obvifen.RENVATEC.Entities.PointsBank.Participant();
                                 response.participant.participantIdentity = new Obvifen.RENVATEC.Entities.PointsBank.ParticipantIdentity();
                                 // The account identifier returned is the bank's number for the
                                 // participant, not the caller's original text. For example,
                                 // "00123" comes back as "123".
-                                response.participant.participantIdentity.accountIdentifier = fusionAccountInfoResponse.Participant.AccountNumber.ToString();
+                                response.participant.participantIdentity.accountIdentifier = fusionParticipantInfoResponse.Participant.AccountNumber.ToString();
                                
                                 response.participant.contactInformation = new Obvifen.RENVATEC.Entities.Participant.IndividualInformation();
                                 response.participant.contactInformation.contactInformation = new Obvifen.RENVATEC.Entities.Participant.ParticipantDemographics();
                                 response.participant.contactInformation.contactInformation.contactName = new Obvifen.RENVATEC.Entities.Participant.ContactName();
-                                response.participant.contactInformation.contactInformation.contactName.firstName = fusionAccountInfoResponse.Participant.FirstName;
-                                response.participant.contactInformation.contactInformation.contactName.lastName = fusionAccountInfoResponse.Participant.LastName;
+                                response.participant.contactInformation.contactInformation.contactName.firstName = fusionParticipantInfoResponse.Participant.FirstName;
+                                response.participant.contactInformation.contactInformation.contactName.lastName = fusionParticipantInfoResponse.Participant.LastName;
                                 // MiddleInitial is converted with ToString here, unlike in the
                                 // account-info mapping. A null initial would throw.
-                                response.participant.contactInformation.contactInformation.contactName.middleInitial = fusionAccountInfoResponse.Participant.MiddleInitial.ToString();
+                                response.participant.contactInformation.contactInformation.contactName.middleInitial = fusionParticipantInfoResponse.Participant.MiddleInitial.ToString();
                                 response.participant.contactInformation.contactInformation.addresses = new Collection<Address>();
                                 Address address = new Address();
-                                address.addressLine1 = fusionAccountInfoResponse.Participant.AddressLine1;
-                                address.addressLine2 = fusionAccountInfoResponse.Participant.AddressLine2;
-                                address.city = fusionAccountInfoResponse.Participant.City;
-                                address.countryCode = fusionAccountInfoResponse.Participant.CountryCode;
-                                address.postalCode = fusionAccountInfoResponse.Participant.PostalCode;
-                                address.stateProvince = fusionAccountInfoResponse.Participant.StateProvince;
+                                address.addressLine1 = fusionParticipantInfoResponse.Participant.AddressLine1;
+                                address.addressLine2 = fusionParticipantInfoResponse.Participant.AddressLine2;
+                                address.city = fusionParticipantInfoResponse.Participant.City;
+                                address.countryCode = fusionParticipantInfoResponse.Participant.CountryCode;
+                                address.postalCode = fusionParticipantInfoResponse.Participant.PostalCode;
+                                address.stateProvince = fusionParticipantInfoResponse.Participant.StateProvince;
                                 response.participant.contactInformation.contactInformation.addresses.Add(address);
 
                                 response.participant.contactInformation.contactInformation.contactNumbers = new Collection<ContactNumber>();
                                 ContactNumber contactNumber1 = new ContactNumber();
-                                contactNumber1.phoneNumber = fusionAccountInfoResponse.Participant.DayPhoneNumber;
+                                contactNumber1.phoneNumber = fusionParticipantInfoResponse.Participant.DayPhoneNumber;
                                 contactNumber1.phoneType = Obvifen.RENVATEC.Entities.Participant.PhoneType.DaytimePhone;
                                 response.participant.contactInformation.contactInformation.contactNumbers.Add(contactNumber1);
                                 ContactNumber contactNumber2 = new ContactNumber();
-                                contactNumber2.phoneNumber = fusionAccountInfoResponse.Participant.NightPhoneNumber;
+                                contactNumber2.phoneNumber = fusionParticipantInfoResponse.Participant.NightPhoneNumber;
                                 contactNumber2.phoneType = Obvifen.RENVATEC.Entities.Participant.PhoneType.Night;
                                 response.participant.contactInformation.contactInformation.contactNumbers.Add(contactNumber2);
                                 ContactNumber contactNumber3 = new ContactNumber();
-                                contactNumber3.phoneNumber = fusionAccountInfoResponse.Participant.MobilePhoneNumber;
+                                contactNumber3.phoneNumber = fusionParticipantInfoResponse.Participant.MobilePhoneNumber;
                                 contactNumber3.phoneType = Obvifen.RENVATEC.Entities.Participant.PhoneType.Mobile;
                                 response.participant.contactInformation.contactInformation.contactNumbers.Add(contactNumber3);
 
@@ -1036,13 +1036,13 @@ namespace Fusion
             finally
             {
                 serviceCallStatus = null;
-                fusionAccountInfoResponse = null;
+                fusionParticipantInfoResponse = null;
             }
             return response;
         }
         private Fusion.ParticipantInfoResponse InvokeFusionForDemo(Account fusionAccountInfoRequest, out ServiceStatus serviceCallStatus)
         {
-            Fusion.ParticipantInfoResponse fusionAccountInfoResponse = null;
+            Fusion.ParticipantInfoResponse fusionParticipantInfoResponse = null;
             serviceCallStatus = new ServiceStatus();
             var responseString = string.Empty;
             try
@@ -1051,8 +1051,8 @@ namespace Fusion
                 // account number.
                 uri = uri + fusionAccountInfoRequest.AccountNumber;
                 responseString = CallFusion(uri, "ParticipantInfo", "GET", "");
-                fusionAccountInfoResponse = serializer.Deserialize<Fusion.ParticipantInfoResponse>(responseString);
-                serviceCallStatus = PopulateStatus(fusionAccountInfoResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
+                fusionParticipantInfoResponse = serializer.Deserialize<Fusion.ParticipantInfoResponse>(responseString);
+                serviceCallStatus = PopulateStatus(fusionParticipantInfoResponse != null ? ErrorFields.SUCCESS : ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
             }
             catch (WebException webex)
             {
@@ -1073,7 +1073,7 @@ namespace Fusion
                 serviceCallStatus = PopulateStatus(ErrorFields.SUBSYTEM_EXCEPTION, new Dictionary<string, string>(), true);
                 EventServiceHelper.MakeLogEntry("ProcessingError", providerEvent, ex, System.AppDomain.CurrentDomain.FriendlyName, Severity.Error);
             }
-            return fusionAccountInfoResponse;
+            return fusionParticipantInfoResponse;
         }
         /// <summary>
         /// This redeems points for an order. Validation requires a configured OrderServiceUri and
@@ -1803,7 +1803,7 @@ namespace Fusion
                                 // plain value. Braces in the template also vanish when the
                                 // dictionary is non-empty, and they remain when it is null or
                                 // empty.
-                                message = message.Replace(string.Format("{0}", item.Key), item.Value);
+                                message = message.Replace(item.Key, item.Value);
                                 message = message.Replace("{", "");
                                 message = message.Replace("}", "");
                             }
@@ -1913,9 +1913,9 @@ namespace Fusion
                 // and it is decrypted for each request.
                 if (ConfigurationManager.AppSettings[clientIdentifier + ":HeaderKey"] != null && ConfigurationManager.AppSettings[clientIdentifier + ":HeaderKeyValue"] != null)
                 {
-                    string headerKeyValue = ConfigurationManager.AppSettings[clientIdentifier + ":HeaderKey"];
-                    string HeaderValue = AESEncryptionDecryption.DecryptStringFromBytes_Aes(Convert.FromBase64String(ConfigurationManager.AppSettings[clientIdentifier + ":HeaderKeyValue"]));
-                    httpWebRequestActivity.Headers.Add(headerKeyValue, HeaderValue);
+                    string headerKey = ConfigurationManager.AppSettings[clientIdentifier + ":HeaderKey"];
+                    string headerValue = AESEncryptionDecryption.DecryptStringFromBytes_Aes(Convert.FromBase64String(ConfigurationManager.AppSettings[clientIdentifier + ":HeaderKeyValue"]));
+                    httpWebRequestActivity.Headers.Add(headerKey, headerValue);
                 }
 
                 // A body is written only for POST with a non-empty payload. GET calls send only
