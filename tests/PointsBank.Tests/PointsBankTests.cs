@@ -100,7 +100,7 @@ namespace Fusion.Tests
         }
 
         [Fact]
-        public void P1_AccountInfo_GivesBalanceDollarValueNameAddressAndThreePhones()
+        public void AccountInfo_GivesBalanceDollarValueNameAddressAndThreePhones()
         {
             var result = AccountInfo("Bank", "1002");
 
@@ -123,7 +123,7 @@ namespace Fusion.Tests
         }
 
         [Fact]
-        public void P2_PointBalance_GivesTheAccountOnly()
+        public void PointBalance_GivesTheAccountOnly()
         {
             var result = Call<PointBalanceSearchResult>("PointBalance", "Bank", Id("1002"));
 
@@ -133,7 +133,7 @@ namespace Fusion.Tests
         }
 
         [Fact]
-        public void P3_Demographics_GivesTheParticipantUnderTheBanksAccountNumber()
+        public void Demographics_GivesTheParticipantUnderTheBanksAccountNumber()
         {
             var result = Call<DemographicsSearchResult>("Demographics", "Bank", Id("001001"));
 
@@ -147,7 +147,7 @@ namespace Fusion.Tests
         }
 
         [Fact]
-        public void P4_RedeemPoints_TakesThePoints_AndGivesTheBanksTransaction()
+        public void RedeemPoints_TakesThePoints_AndGivesTheBanksTransaction()
         {
             long before = Balance("1001");
             var result = Redeem("Bank", "1001", "11", "120");
@@ -158,7 +158,7 @@ namespace Fusion.Tests
         }
 
         [Fact]
-        public void P5_ReturnPoints_GivesTheRedeemedPointsBack()
+        public void ReturnPoints_GivesTheRedeemedPointsBack()
         {
             long before = Balance("1001");
             string redeemed = Redeem("Bank", "1001", "12", "70").transactionInformation.transactionReferenceCode;
@@ -171,7 +171,7 @@ namespace Fusion.Tests
         }
 
         [Fact]
-        public void P6_CancelPoints_GivesTheRedeemedPointsBack()
+        public void CancelPoints_GivesTheRedeemedPointsBack()
         {
             long before = Balance("1001");
             string redeemed = Redeem("Bank", "1001", "14", "30").transactionInformation.transactionReferenceCode;
@@ -187,7 +187,7 @@ namespace Fusion.Tests
         }
 
         [Fact]
-        public void P7_UnsupportedOperations_AnswerNotImplemented_WithoutCallingTheBank()
+        public void UnsupportedOperations_AnswerNotImplemented_WithoutCallingTheBank()
         {
             foreach (string operation in new[] { "ReversePoints", "IssuePoints", "TransactionHistory", "HoldPoints", "ServiceStatusCheck", "AccountBalances", "TransactionHistoryExtended" })
             {
